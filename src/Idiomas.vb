@@ -1,0 +1,30 @@
+' Translates interface text by looking up each Spanish string in the traduc table.
+' TraducirPrincipalWindows8 must run first because it creates the wrapper that
+' ObtenerTextoTraducido queries.
+Imports System.Data.OleDb
+Imports System.Windows.Forms
+
+
+Partial Public Class Idiomas
+    Dim _conexionBD As ConexionBD
+    Dim _conexionOle As OleDbConnection
+
+
+    Public Sub TraducirPrincipalWindows8(ByVal Conexion As OleDbConnection, ByRef form As Control)
+
+        _conexionBD = New ConexionBD(Conexion)
+        LanzarTraduccion(form)
+    End Sub
+    Private Function ObtenerTextoTraducido(ByVal cadena As String) As String
+        Dim resultado As String = cadena
+        ' Single quotes are doubled so the text can sit inside the SQL literal, and when no row
+        ' matches, the original text is returned.
+        Dim reader As DataTableReader = _conexionBD.ConsultaBD_DataTableReader("select * from traduc WHERE castellano = '" & Replace(cadena, "'", "''") & "'")
+        If reader.Read() Then
+            resultado = reader("textotraducido")
+        End If
+        reader.Close()
+        Return resultado
+    End Function
+
+End Class
