@@ -6,7 +6,7 @@
 ' returns a fixed color whenever parsing fails. ObtenerIndicecol and AumentarIndicecol read and
 ' raise a per-key coloring index, and the restriction methods match config rows on the table
 ' name's prefix.
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Drawing
 Imports System.Text.RegularExpressions
 

@@ -612,6 +612,27 @@ Partial Public Class ConexionBD
 
     End Function
 
+    ''' <summary>
+    ''' Tells whether the row that condicion picks in Tabla exists. When it does, it hands back the
+    ''' old value of each named field from that row and its new value from cadenaValores.
+    ''' </summary>
+    Private Function ExisteCondicion(ByVal Tabla As String, ByVal condicion As String, ByVal cadenaValores As String, ByVal campo As String, ByRef datoant As String, ByRef datonue As String, ByVal campo1 As String, ByRef datoant1 As String, ByRef datonue1 As String, ByVal campo2 As String, ByRef datoant2 As String, ByRef datonue2 As String) As Boolean
+        Dim consulta As String = "select * from " & Tabla
+        If condicion <> "" Then consulta = consulta & " where " & condicion
+
+        Dim lector As DataTableReader = ConsultaBD_DataTableReader(consulta)
+        ExisteCondicion = lector.Read
+        If ExisteCondicion Then
+            datoant = lector(campo).ToString
+            datoant1 = lector(campo1).ToString
+            datoant2 = lector(campo2).ToString
+            datonue = obtener_cadena_valor_campo_bd_replace(cadenaValores, campo)
+            datonue1 = obtener_cadena_valor_campo_bd_replace(cadenaValores, campo1)
+            datonue2 = obtener_cadena_valor_campo_bd_replace(cadenaValores, campo2)
+        End If
+        lector.Close()
+    End Function
+
     Private Function obtener_cadena_valor_campo_bd_replace(ByVal cadena_input As String, ByVal cadena As String) As String
         Dim splitdatosconsulta As String() = Split(cadena_input, ",")
         Dim fila As Integer
@@ -620,7 +641,7 @@ Partial Public Class ConexionBD
         Dim valor As String = ""
         fila = 0
         If UBound(splitdatosconsulta) > 0 Then
-            While (fila < UBound(splitdatosconsulta)) And (bool = False)
+            While (fila <= UBound(splitdatosconsulta)) And (bool = False)
                 If Trim(UCase(Split(splitdatosconsulta(fila), "=")(0))) = UCase(cadena) Then
                     bool = True
                     valor = UCase(Split(splitdatosconsulta(fila), "=")(1))

@@ -1,7 +1,7 @@
 ' Translates interface text by looking up each Spanish string in the traduc table.
 ' TraducirPrincipalWindows8 must run first because it creates the wrapper that
 ' ObtenerTextoTraducido queries.
-Imports System.Data.OleDb
+Imports OleDb
 Imports System.Windows.Forms
 
 
@@ -14,6 +14,15 @@ Partial Public Class Idiomas
 
         _conexionBD = New ConexionBD(Conexion)
         LanzarTraduccion(form)
+    End Sub
+    ''' <summary>
+    ''' Translates the control's text and, through its child controls, every text below it.
+    ''' </summary>
+    Private Sub LanzarTraduccion(ByVal control As Control)
+        control.Text = ObtenerTextoTraducido(control.Text)
+        For Each hijo As Control In control.Controls
+            LanzarTraduccion(hijo)
+        Next
     End Sub
     Private Function ObtenerTextoTraducido(ByVal cadena As String) As String
         Dim resultado As String = cadena

@@ -51,6 +51,15 @@ Partial Public Class Utilidades1
         RegOkWin()
     End Sub
 
+    ''' <summary>
+    ''' Records that this machine's registration went through: a fresh stamp under the 8193 key,
+    ''' written for the disk serial and Procedure in the form of the first write of SaveRecords.
+    ''' </summary>
+    Private Sub RegOkWin()
+        Dim registro As String = BuildStamp(StringConstants.GetString(4266), StringConstants.GetString(8193))
+        _connection.GrabacionBD(StringConstants.GetString(10781) & StringConstants.GetString(10517) & registro & StringConstants.GetString(6516) & StringConstants.GetString(10874) & DecodeCharCodes(disco_num, StringConstants.GetString(8193)) & StringConstants.GetString(10925) & DecodeCharCodes(Procedure, StringConstants.GetString(8193)) & StringConstants.GetString(516))
+    End Sub
+
     Public Function ComprobarFechas(param1 As Integer) As Boolean
         ComprobarFechas = NumericConstants.ReadInt32(8728) <> 0
 
