@@ -585,7 +585,7 @@ Partial Public Class ConexionBD
 
         Dim identificardor_incidencia As Long = GetNextIncidenceId(codigoIncidencia, condicion)
         consultaInsertarIncidencia = "insert into incidencias_generales (FechaIncidencia,HoraIncidencia,CodIncidencia_general,TablaAfectada,SiteInfo," & _
-            "Campo_BD,Dato_Viejo,Campo_BD1,Dato_Viejo1,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
+            "Campo_BD,Dato_Viejo,Dato_Nuevo,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
             " values ('" & Date.Now.ToShortDateString & "','" & Date.Now.ToShortTimeString & "','" & codigoIncidencia & "','" & Tabla & "','" & _
             Replace(condicion, "'", "''") & "'," & identificardor_incidencia & ",'" & dato1_anterior & "','" & dato1_nuevo & "','" & textolibreincidencia & "'," & codEmpleado_Autor & ")"
 
