@@ -15,7 +15,6 @@ Module Program
         ' migracion_bd_local appends each sent statement to the file named after the library's folder.
         Dim migracion As String = Application.StartupPath & ".SQL"
         File.WriteAllText(migracion, "")
-        Directory.SetCurrentDirectory(Path.GetDirectoryName(Application.StartupPath))
 
         bd.Insert_BD_Local("config", "Item=ventas,Valor=10,tabla=pedido,campo=Cprog,ItemValor=unidades,", "", True)
         Console.WriteLine("GrabacionBD: " & bd.GrabacionBD("insert into traduc (castellano, textotraducido) values ('Salir', 'Exit')"))

@@ -373,8 +373,8 @@ Public Class Colorear
         ' "superhipergiga" also contains "super", "giga" and "hipergiga" but ends at 384. If no
         ' word matches, the index stays 8.
         indice = 8
-        If Conexion.DataSource.Contains("muydificil") Then indice = 12
         If Conexion.DataSource.Contains("dificil") Then indice = 16
+        If Conexion.DataSource.Contains("muydificil") Then indice = 12
         If Conexion.DataSource.Contains("normal") Then indice = 24
         If Conexion.DataSource.Contains("facil") Then indice = 32
         If Conexion.DataSource.Contains("muyfacil") Then indice = 48

@@ -112,7 +112,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = consulta.Replace("''", "Null")
+            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -143,7 +143,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = consulta.Replace("''", "Null")
+            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -174,7 +174,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = consulta.Replace("''", "Null")
+            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -197,12 +197,12 @@ Partial Public Class ConexionBD
     End Function
 
 
-    Public Function GrabacionBD(ByVal consulta As String) As Integer
+    Public Function GrabacionBD(ByVal consulta As String, ByVal ParamArray valores() As Object) As Integer
         Dim st As Integer = 0
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = consulta.Replace("''", "Null")
+            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -211,12 +211,15 @@ Partial Public Class ConexionBD
 
         Try
             comando2 = New OleDb.OleDbCommand(consulta, Me._conexion)
+            For Each valor As Object In valores
+                comando2.Parameters.AddWithValue("?", If(esAccess2000 AndAlso "".Equals(valor), DBNull.Value, valor))
+            Next
             st = comando2.ExecuteNonQuery()
 
         Catch ex As OleDb.OleDbException
-
+            st = -1
         Catch ex As Exception
-
+            st = -1
         End Try
 
         If comando2 IsNot Nothing Then
@@ -244,8 +247,8 @@ Partial Public Class ConexionBD
 
             If InStr(mcampos(i), "=") <= 0 Then
 
-                mcampos(i - 1) = mcampos(i - 1) & mcampos(i)
-                mcampos(i) = ""
+                mcampos(i) = mcampos(i - 1) & "," & mcampos(i)
+                mcampos(i - 1) = ""
 
             End If
         Next
@@ -284,8 +287,7 @@ Partial Public Class ConexionBD
 
 
             Valores = "insert into " & Tabla & " " & vcamposSql & " values " & ValoresB
-            GrabacionBD(Valores)
-            If Migracion Then migracion_bd_local(Valores, tienda)
+            If GrabacionBD(Valores) >= 0 And Migracion Then migracion_bd_local(Valores, tienda)
         End If
 
     End Sub
@@ -305,8 +307,8 @@ Partial Public Class ConexionBD
 
             If InStr(mcampos(i), "=") <= 0 Then
 
-                mcampos(i - 1) = mcampos(i - 1) & mcampos(i)
-                mcampos(i) = ""
+                mcampos(i) = mcampos(i - 1) & "," & mcampos(i)
+                mcampos(i - 1) = ""
 
             End If
         Next
@@ -376,8 +378,7 @@ Partial Public Class ConexionBD
             GenerarIncidencia(Tabla, condicion, ValoresB, DetalleModificacion, CodIncidencia, codEmpleado_autor, textolibreincidencia)
         End If
 
-        GrabacionBD(ConsultaB)
-        If Migracion Then migracion_bd_local(ConsultaB, tienda)
+        If GrabacionBD(ConsultaB) >= 0 And Migracion Then migracion_bd_local(ConsultaB, tienda)
 
     End Sub
 
@@ -391,8 +392,7 @@ Partial Public Class ConexionBD
             Consulta = "Delete from " & Tabla & " where " & condicion
         End If
 
-        GrabacionBD(Consulta)
-        If Migracion Then migracion_bd_local(Consulta, tienda)
+        If GrabacionBD(Consulta) >= 0 And Migracion Then migracion_bd_local(Consulta, tienda)
 
     End Sub
 
@@ -550,9 +550,9 @@ Partial Public Class ConexionBD
         If DetalleModificacion = "" Then
             consultaInsertarIncidencia = "insert into incidencias_generales (FechaIncidencia,HoraIncidencia,CodIncidencia_general,TablaAfectada,SiteInfo,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
             " values ('" & Date.Now.ToShortDateString & "','" & Date.Now.ToShortTimeString & "','" & codigoIncidencia & "','" & Tabla & "','" & _
-            Replace(condicion, "'", "''") & "','" & textolibreincidencia & "'," & codEmpleado_Autor & ")"
+            Replace(condicion, "'", "''") & "',?," & codEmpleado_Autor & ")"
 
-            GrabacionBD(consultaInsertarIncidencia)
+            GrabacionBD(consultaInsertarIncidencia, textolibreincidencia)
         Else
             campo = Split(DetalleModificacion, ",")(0)
             campo1 = Split(DetalleModificacion, ",")(1)
@@ -561,9 +561,9 @@ Partial Public Class ConexionBD
                 consultaInsertarIncidencia = "insert into incidencias_generales (FechaIncidencia,HoraIncidencia,CodIncidencia_general,TablaAfectada,SiteInfo," & _
                 "Campo_BD,Dato_Viejo,Dato_Nuevo,Campo_BD1,Dato_Viejo1,Dato_Nuevo1,Campo_BD2,Dato_Viejo2,Dato_Nuevo2,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
                 " values ('" & Date.Now.ToShortDateString & "','" & Date.Now.ToShortTimeString & "','" & codigoIncidencia & "','" & Tabla & "','" & _
-                Replace(condicion, "'", "''") & "','" & campo & "','" & datoant & "','" & datonue & "','" & campo1 & "','" & datoant1 & "','" & datonue1 & "','" & _
-                campo2 & "','" & datoant2 & "','" & datonue2 & "','" & textolibreincidencia & "'," & codEmpleado_Autor & ")"
-                GrabacionBD(consultaInsertarIncidencia)
+                Replace(condicion, "'", "''") & "','" & campo & "',?,?,'" & campo1 & "',?,?,'" & _
+                campo2 & "',?,?,?," & codEmpleado_Autor & ")"
+                GrabacionBD(consultaInsertarIncidencia, datoant, datonue, datoant1, datonue1, datoant2, datonue2, textolibreincidencia)
             End If
         End If
     End Sub
@@ -587,15 +587,15 @@ Partial Public Class ConexionBD
         consultaInsertarIncidencia = "insert into incidencias_generales (FechaIncidencia,HoraIncidencia,CodIncidencia_general,TablaAfectada,SiteInfo," & _
             "Campo_BD,Dato_Viejo,Dato_Nuevo,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
             " values ('" & Date.Now.ToShortDateString & "','" & Date.Now.ToShortTimeString & "','" & codigoIncidencia & "','" & Tabla & "','" & _
-            Replace(condicion, "'", "''") & "'," & identificardor_incidencia & ",'" & dato1_anterior & "','" & dato1_nuevo & "','" & textolibreincidencia & "'," & codEmpleado_Autor & ")"
+            Replace(condicion, "'", "''") & "'," & identificardor_incidencia & ",?,?,?," & codEmpleado_Autor & ")"
 
-        GrabacionBD(consultaInsertarIncidencia)
+        GrabacionBD(consultaInsertarIncidencia, dato1_anterior, dato1_nuevo, textolibreincidencia)
     End Sub
 
     Friend Function GetNextIncidenceId(ByVal CodigoIncidencia As String, ByVal condicion As String) As Long
         Dim identificardor As Long = 0
 
-        Dim consultamaximoincidencia As String = "select max(cod_interno)  as codigoincidencia from incidencias_generales where coincidencia_general='" & _
+        Dim consultamaximoincidencia As String = "select max(cod_interno)  as codigoincidencia from incidencias_generales where CodIncidencia_general='" & _
                CodigoIncidencia & "' and cod_interno in(select cod_incidencia from incidencias_generales_detalle where campo='" & _
                Replace(condicion, "'", "''") & "')"
 
@@ -676,7 +676,8 @@ Partial Public Class ConexionBD
         Else
             Fichero = Dir(contenido & ".SQL", vbReadOnly)
         End If
-        Dim writer As New System.IO.StreamWriter(Fichero, True)
+        If Fichero = "" Then Fichero = System.IO.Path.GetFileName(contenido & ".SQL")
+        Dim writer As New System.IO.StreamWriter(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(contenido & ".SQL"), Fichero), True)
         writer.WriteLine(sentencia)
         writer.Close()
     End Sub

@@ -7,7 +7,7 @@ CREATE TABLE configcolorcampospredeterm (codigo INTEGER, ColorPadre TEXT, ColorH
     colorcabeceragrid TEXT, ColorLetraBotonPanel TEXT, ColorFocoGrid TEXT, colorcampo3 TEXT, colorcampo4 TEXT);
 CREATE TABLE traduc (castellano TEXT, textotraducido TEXT);
 CREATE TABLE incidencias_generales (cod_interno INTEGER PRIMARY KEY AUTOINCREMENT, FechaIncidencia TEXT, HoraIncidencia TEXT,
-    CodIncidencia_general TEXT, coincidencia_general TEXT, TablaAfectada TEXT, SiteInfo TEXT,
+    CodIncidencia_general TEXT, TablaAfectada TEXT, SiteInfo TEXT,
     Campo_BD TEXT, Dato_Viejo TEXT, Dato_Nuevo TEXT, Campo_BD1 TEXT, Dato_Viejo1 TEXT, Dato_Nuevo1 TEXT,
     Campo_BD2 TEXT, Dato_Viejo2 TEXT, Dato_Nuevo2 TEXT, TXTLIBREINCIDENCIA TEXT, Cod_Empleado INTEGER);
 CREATE TABLE incidencias_generales_detalle (cod_incidencia INTEGER, campo TEXT);

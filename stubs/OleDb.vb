@@ -110,23 +110,32 @@ Namespace OleDb
             _connection = connection
         End Sub
 
+        ''' <summary>Values for the statement's "?" marks, bound in the order they are added.</summary>
+        Public ReadOnly Property Parameters As New OleDbParameterCollection
+
         Public Function ExecuteReader() As OleDbDataReader
             Return Run(Function() New OleDbDataReader(ToSqlite(_sql, _connection).ExecuteReader()))
         End Function
 
         Public Function ExecuteNonQuery() As Integer
-            Return Run(Function() ToSqlite(_sql, _connection).ExecuteNonQuery())
+            Return Run(Function() ToSqlite(_sql, _connection, Parameters).ExecuteNonQuery())
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         ''' <summary>Builds the SQLite command; like OleDb, it needs SQL and an open connection.</summary>
-        Friend Shared Function ToSqlite(ByVal sql As String, ByVal connection As OleDbConnection) As SqliteCommand
+        Friend Shared Function ToSqlite(ByVal sql As String, ByVal connection As OleDbConnection, Optional ByVal parameters As OleDbParameterCollection = Nothing) As SqliteCommand
             If String.IsNullOrEmpty(sql) Then Throw New InvalidOperationException("The command has no SQL text.")
             If connection Is Nothing OrElse connection.State <> ConnectionState.Open Then Throw New InvalidOperationException("The connection is not open.")
             Dim text = Regex.Replace(sql, "#(\d{1,2})/(\d{1,2})/(\d{4})#", Function(m) "'" & New Date(CInt(m.Groups(3).Value), CInt(m.Groups(1).Value), CInt(m.Groups(2).Value)).ToString("yyyy-MM-dd") & "'")
-            Return New SqliteCommand(text, connection.Sqlite)
+            Dim command As New SqliteCommand(text, connection.Sqlite)
+            If parameters IsNot Nothing Then
+                For Each value In parameters.Values
+                    command.Parameters.Add(New SqliteParameter With {.Value = value})
+                Next
+            End If
+            Return command
         End Function
 
         ''' <summary>Engine errors reach the caller as OleDbException, as OleDb gives them.</summary>
@@ -137,6 +146,15 @@ Namespace OleDb
                 Throw New OleDbException(ex.Message, ex)
             End Try
         End Function
+    End Class
+
+    Public Class OleDbParameterCollection
+        Friend ReadOnly Values As New List(Of Object)
+
+        ''' <summary>As in OleDb, the name is not used: values go to the "?" marks by position.</summary>
+        Public Sub AddWithValue(ByVal name As String, ByVal value As Object)
+            Values.Add(value)
+        End Sub
     End Class
 
     Public Class OleDbDataReader

@@ -43,6 +43,11 @@ Public Class ConexionBDTests
         Dim fila = bd.ConsultaBD_DataTable("select typeof(cod_incidencia), campo from incidencias_generales_detalle").Rows(0)
         Assert.That(fila(0), [Is].EqualTo("integer"))
         Assert.That(fila(1), [Is].EqualTo("0012"))
+        bd.Insert_BD_Local("config", "Item=O'Brien,Valor=1,5,0,", "", False)
+        fila = bd.ConsultaBD_DataTable("select Item, Valor from config").Rows(0)
+        Assert.That(fila(0), [Is].EqualTo("O'Brien"))
+        ' A comma inside a value stays, in the #coma# mark that the code gives it.
+        Assert.That(fila(1), [Is].EqualTo("1#coma#5#coma#0"))
     End Sub
 
     <Test>
@@ -69,13 +74,15 @@ Public Class ConexionBDTests
         Assert.That(Valor("select SiteInfo from incidencias_generales"), [Is].EqualTo("art_id=5"))
         bd.GenerarIncidencia("config", "Item='nada'", "Valor=1", "Valor,tabla,campo", "MOD", 7)
         Assert.That(Valor("select count(*) from incidencias_generales"), [Is].EqualTo(1))
+        bd.GenerarIncidencia("articulos", "art_id=6", "", "", "BORRADO", 7, "it's")
+        Assert.That(Valor("select TXTLIBREINCIDENCIA from incidencias_generales where SiteInfo='art_id=6'"), [Is].EqualTo("it's"))
     End Sub
 
     <Test>
     Public Sub GuardarIncidenciaModificacionEliminacion_NumbersAfterTheLastIncidenceOfTheCondition()
         bd.GuardarIncidenciaModificacionEliminacion("articulos", "art_id=5", "1", "2", "MOD", 7)
         Assert.That(bd.ConsultaBD_DataTable("select Campo_BD, Dato_Viejo, Dato_Nuevo from incidencias_generales").Rows(0).ItemArray, [Is].EqualTo({"0", "1", "2"}))
-        bd.GrabacionBD("insert into incidencias_generales (cod_interno, coincidencia_general) values (40, 'MOD')")
+        bd.GrabacionBD("insert into incidencias_generales (cod_interno, CodIncidencia_general) values (40, 'MOD')")
         bd.GrabacionBD("insert into incidencias_generales_detalle (cod_incidencia, campo) values (40, 'art_id=5')")
         bd.GuardarIncidenciaModificacionEliminacion("articulos", "art_id=5", "1", "2", "MOD", 7)
         Assert.That(Valor("select Campo_BD from incidencias_generales where cod_interno > 40"), [Is].EqualTo("41"))
@@ -84,8 +91,9 @@ Public Class ConexionBDTests
     <Test>
     Public Sub Delete_BD_Local_RemovesOnlyTheRowsOfTheCondition_AndMigrationLogsIt()
         Dim migracion As String = Application.StartupPath & ".SQL"
-        File.WriteAllText(migracion, "")
-        Directory.SetCurrentDirectory(Path.GetDirectoryName(Application.StartupPath))
+        File.Delete(migracion)
+        bd.Delete_BD_Local("nada", "", True)
+        Assert.That(File.Exists(migracion), [Is].False)
         bd.GrabacionBD("insert into traduc (castellano) values ('a')")
         bd.GrabacionBD("insert into traduc (castellano) values ('b')")
         bd.Delete_BD_Local("traduc", "", True, "castellano='a'")
@@ -100,7 +108,7 @@ Public Class ConexionBDTests
         Assert.That(lector.Read AndAlso lector("Item") = "a")
         lector.Close()
         Assert.That(bd.ConsultaBD_DataTableReader("select Item from config").Read)
-        Assert.That(bd.GrabacionBD("insert into nada values (1)"), [Is].EqualTo(0))
+        Assert.That(bd.GrabacionBD("insert into nada values (1)"), [Is].EqualTo(-1))
     End Sub
 End Class
 
