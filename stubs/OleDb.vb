@@ -114,7 +114,7 @@ Namespace OleDb
         Public ReadOnly Property Parameters As New OleDbParameterCollection
 
         Public Function ExecuteReader() As OleDbDataReader
-            Return Run(Function() New OleDbDataReader(ToSqlite(_sql, _connection).ExecuteReader()))
+            Return Run(Function() New OleDbDataReader(ToSqlite(_sql, _connection, Parameters).ExecuteReader()))
         End Function
 
         Public Function ExecuteNonQuery() As Integer
