@@ -25,8 +25,7 @@ Partial Public Class ConexionBD
 
         Dim DatoT As String
         DatoT = InputBox("TIPO DE LICENCIA", "Datos ACCESO", "", -1, -1)
-        Dim conexion2 As String = ""
-        Dim intSalir As Long = 0
+        Dim cadenaConexion As String = ""
 
         Select Case Trim(DatoT)
             Case "1"
@@ -67,13 +66,13 @@ Partial Public Class ConexionBD
                 iniperfil = DatoT
 
         End Select
-        If iniperfil.Length > intSalir Then
-            conexion2 = "provider=Microsoft.Jet.OLEDB.4.0;data source=" & Application.StartupPath & "\DataBase\" & iniperfil & ".MDB"
+        If iniperfil.Length > 0 Then
+            cadenaConexion = "provider=Microsoft.Jet.OLEDB.4.0;data source=" & Application.StartupPath & "\DataBase\" & iniperfil & ".MDB"
             If NuevoConectar Then
-                conexion2 = "provider=Microsoft.ACE.OLEDB.12.0;data source=" & Application.StartupPath & "\DataBase\" & iniperfil & ".MDB"
+                cadenaConexion = "provider=Microsoft.ACE.OLEDB.12.0;data source=" & Application.StartupPath & "\DataBase\" & iniperfil & ".MDB"
             End If
 
-            Dim conectar As New OleDb.OleDbConnection(conexion2)
+            Dim conectar As New OleDb.OleDbConnection(cadenaConexion)
 
             Try
                 conectar.Open()
@@ -87,12 +86,11 @@ Partial Public Class ConexionBD
     End Function
 
     Public Shared Function AbrirConexionXTipoPrograma(ByVal tipoPrograma As String) As ConexionBD
-        Dim conexion2 As String = ""
-        Dim intSalir As Long = 0
+        Dim cadenaConexion As String = ""
 
         If tipoPrograma.Length > 0 Then
-            conexion2 = "provider=Microsoft.Jet.OLEDB.4.0;data source= " & Application.StartupPath & "\dataBase\" & tipoPrograma & ".MDB"
-            Dim conectar As New OleDb.OleDbConnection(conexion2)
+            cadenaConexion = "provider=Microsoft.Jet.OLEDB.4.0;data source= " & Application.StartupPath & "\dataBase\" & tipoPrograma & ".MDB"
+            Dim conectar As New OleDb.OleDbConnection(cadenaConexion)
 
             Try
                 conectar.Open()
@@ -117,11 +115,11 @@ Partial Public Class ConexionBD
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
 
-        Dim comando2 As OleDb.OleDbCommand = New OleDb.OleDbCommand
+        Dim comando As OleDb.OleDbCommand = New OleDb.OleDbCommand
 
         Try
-            comando2 = New OleDb.OleDbCommand(consulta, Me._conexion)
-            resulsql = comando2.ExecuteReader
+            comando = New OleDb.OleDbCommand(consulta, Me._conexion)
+            resulsql = comando.ExecuteReader
 
         Catch ex As OleDb.OleDbException
 
@@ -130,8 +128,8 @@ Partial Public Class ConexionBD
         End Try
 
 
-        If comando2 IsNot Nothing Then
-            comando2.Dispose()
+        If comando IsNot Nothing Then
+            comando.Dispose()
         End If
 
         Return resulsql
@@ -150,9 +148,9 @@ Partial Public Class ConexionBD
 
         Try
 
-            Using cmd As New OleDb.OleDbDataAdapter(consulta, Me._conexion)
+            Using adaptador As New OleDb.OleDbDataAdapter(consulta, Me._conexion)
                 Using dt As New DataTable()
-                    cmd.Fill(dt)
+                    adaptador.Fill(dt)
                     resulsql = dt.CreateDataReader()
                 End Using
             End Using
@@ -181,10 +179,10 @@ Partial Public Class ConexionBD
 
         Try
 
-            Dim FilaDeTrabajo As OleDb.OleDbDataAdapter
-            FilaDeTrabajo = New OleDb.OleDbDataAdapter(consulta, Me._conexion)
+            Dim adaptador As OleDb.OleDbDataAdapter
+            adaptador = New OleDb.OleDbDataAdapter(consulta, Me._conexion)
             resulsql = New DataTable
-            FilaDeTrabajo.Fill(resulsql)
+            adaptador.Fill(resulsql)
 
         Catch ex As OleDb.OleDbException
 
@@ -207,14 +205,14 @@ Partial Public Class ConexionBD
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
 
-        Dim comando2 As OleDb.OleDbCommand = New OleDb.OleDbCommand
+        Dim comando As OleDb.OleDbCommand = New OleDb.OleDbCommand
 
         Try
-            comando2 = New OleDb.OleDbCommand(consulta, Me._conexion)
+            comando = New OleDb.OleDbCommand(consulta, Me._conexion)
             For Each valor As Object In valores
-                comando2.Parameters.AddWithValue("?", If(esAccess2000 AndAlso "".Equals(valor), DBNull.Value, valor))
+                comando.Parameters.AddWithValue("?", If(esAccess2000 AndAlso "".Equals(valor), DBNull.Value, valor))
             Next
-            st = comando2.ExecuteNonQuery()
+            st = comando.ExecuteNonQuery()
 
         Catch ex As OleDb.OleDbException
             st = -1
@@ -222,8 +220,8 @@ Partial Public Class ConexionBD
             st = -1
         End Try
 
-        If comando2 IsNot Nothing Then
-            comando2.Dispose()
+        If comando IsNot Nothing Then
+            comando.Dispose()
         End If
 
         Return st
@@ -253,7 +251,7 @@ Partial Public Class ConexionBD
             End If
         Next
 
-        mvalores1 = New String(UBound(mcampos) + 0) {}
+        mvalores1 = New String(UBound(mcampos)) {}
         mvalores2 = New String(UBound(mcampos) + 1) {}
 
         For i = 0 To (UBound(mcampos) - 1)
@@ -313,7 +311,7 @@ Partial Public Class ConexionBD
             End If
         Next
 
-        mvalores1 = New String(UBound(mcampos) + 0) {}
+        mvalores1 = New String(UBound(mcampos)) {}
         mvalores2 = New String(UBound(mcampos) + 1) {}
 
         For i = 0 To (UBound(mcampos) - 1)
@@ -351,11 +349,11 @@ Partial Public Class ConexionBD
                 ValoresB = ValoresB & " and " & tienda & "'"
             End If
             If condicion = "" Then
-                Dim casa As String = "[" & Tabla & "] T1"
-                ConsultaB = "Update " & casa & " SET " & ValoresB
+                Dim tablaConAlias As String = "[" & Tabla & "] T1"
+                ConsultaB = "Update " & tablaConAlias & " SET " & ValoresB
             Else
-                Dim casa As String = "[" & Tabla & "] T1"
-                ConsultaB = "Update " & casa & " SET " & ValoresB
+                Dim tablaConAlias As String = "[" & Tabla & "] T1"
+                ConsultaB = "Update " & tablaConAlias & " SET " & ValoresB
                 If LCase(condicion).Contains(" join ") Then
                     Dim con As String() = {" join "}
                     Dim splits() As String = condicion.Split(con, StringSplitOptions.None)
@@ -400,7 +398,6 @@ Partial Public Class ConexionBD
     ByVal ArrayStringCamposBDlocal As String(),
     ByVal ArrayStringValoresCorrespondenteBDLocal As String()) As String
         Dim i As Integer
-        Dim ValoresRetorno As String = ""
         Dim strCadenaValores As String = ""
 
         Dim dataSetResult As New DataSet
@@ -436,8 +433,7 @@ Partial Public Class ConexionBD
         Next
         strCadenaValores = Mid(strCadenaValores, 1, Len(strCadenaValores) - 1)
         strCadenaValores = "(" & strCadenaValores & ")"
-        ValoresRetorno = strCadenaValores
-        Return ValoresRetorno
+        Return strCadenaValores
     End Function
 
     Private Function corregir_cadena_update_BD_Local(ByVal cadenaNombreTabla As String,
@@ -445,7 +441,6 @@ Partial Public Class ConexionBD
     ByVal ArrayStringValoresCorrespondenteBDLocal As String()) As String
 
         Dim i As Integer
-        Dim ValoresRetorno As String = ""
         Dim strCadenaValores As String = ""
         Dim dataSetResult As New DataSet
 
@@ -481,9 +476,8 @@ Partial Public Class ConexionBD
         Next
 
         strCadenaValores = Mid(strCadenaValores, 1, Len(strCadenaValores) - 1)
-        ValoresRetorno = strCadenaValores
 
-        Return ValoresRetorno
+        Return strCadenaValores
     End Function
 
     Private Function corregir_cadena_update_BD_Local_con_alias(ByVal cadenaNombreTabla As String,
@@ -492,7 +486,6 @@ Partial Public Class ConexionBD
 
         Dim aliasTabla As String = "T1"
         Dim i As Integer
-        Dim ValoresRetorno As String = ""
         Dim strCadenaValores As String = ""
         Dim dataSetResult As New DataSet
 
@@ -528,8 +521,7 @@ Partial Public Class ConexionBD
 
         Next
         strCadenaValores = Mid(strCadenaValores, 1, Len(strCadenaValores) - 1)
-        ValoresRetorno = strCadenaValores
-        Return ValoresRetorno
+        Return strCadenaValores
     End Function
 
     Public Sub GenerarIncidencia(ByVal Tabla As String, ByVal condicion As String, ByVal cadenaValores As String, ByVal DetalleModificacion As String, ByVal codigoIncidencia As String, ByVal codEmpleado_Autor As Long, Optional ByVal textolibreincidencia As String = "")
@@ -571,29 +563,18 @@ Partial Public Class ConexionBD
     Public Sub GuardarIncidenciaModificacionEliminacion(ByVal Tabla As String, ByVal condicion As String, ByVal dato1_anterior As String, ByVal dato1_nuevo As String, ByVal codigoIncidencia As String, ByVal codEmpleado_Autor As Long, Optional ByVal textolibreincidencia As String = "")
 
         Dim consultaInsertarIncidencia As String = ""
-        Dim datoant As String = ""
-        Dim datonue As String = ""
-        Dim datoant1 As String = ""
-        Dim datonue1 As String = ""
-        Dim datoant2 As String = ""
-        Dim datonue2 As String = ""
-        Dim campo As String = ""
-        Dim campo1 As String = ""
-        Dim campo2 As String = ""
 
-        consultaInsertarIncidencia = ""
-
-        Dim identificardor_incidencia As Long = GetNextIncidenceId(codigoIncidencia, condicion)
+        Dim identificador_incidencia As Long = GetNextIncidenceId(codigoIncidencia, condicion)
         consultaInsertarIncidencia = "insert into incidencias_generales (FechaIncidencia,HoraIncidencia,CodIncidencia_general,TablaAfectada,SiteInfo," & _
             "Campo_BD,Dato_Viejo,Dato_Nuevo,TXTLIBREINCIDENCIA,Cod_Empleado)" & _
             " values ('" & Date.Now.ToShortDateString & "','" & Date.Now.ToShortTimeString & "','" & codigoIncidencia & "','" & Tabla & "','" & _
-            Replace(condicion, "'", "''") & "'," & identificardor_incidencia & ",?,?,?," & codEmpleado_Autor & ")"
+            Replace(condicion, "'", "''") & "'," & identificador_incidencia & ",?,?,?," & codEmpleado_Autor & ")"
 
         GrabacionBD(consultaInsertarIncidencia, dato1_anterior, dato1_nuevo, textolibreincidencia)
     End Sub
 
     Friend Function GetNextIncidenceId(ByVal CodigoIncidencia As String, ByVal condicion As String) As Long
-        Dim identificardor As Long = 0
+        Dim identificador As Long = 0
 
         Dim consultamaximoincidencia As String = "select max(cod_interno)  as codigoincidencia from incidencias_generales where CodIncidencia_general='" & _
                CodigoIncidencia & "' and cod_interno in(select cod_incidencia from incidencias_generales_detalle where campo='" & _
@@ -604,11 +585,11 @@ Partial Public Class ConexionBD
         DTR_incidencia = ConsultaBD_DataTableReader(consultamaximoincidencia)
         If DTR_incidencia.Read Then
             If Not IsDBNull(DTR_incidencia("codigoincidencia")) Then
-                identificardor = DTR_incidencia("codigoincidencia") + 1
+                identificador = DTR_incidencia("codigoincidencia") + 1
             End If
         End If
 
-        Return identificardor
+        Return identificador
 
     End Function
 
@@ -636,14 +617,14 @@ Partial Public Class ConexionBD
     Private Function obtener_cadena_valor_campo_bd_replace(ByVal cadena_input As String, ByVal cadena As String) As String
         Dim splitdatosconsulta As String() = Split(cadena_input, ",")
         Dim fila As Integer
-        Dim bool As Boolean
-        bool = False
+        Dim encontrado As Boolean
+        encontrado = False
         Dim valor As String = ""
         fila = 0
         If UBound(splitdatosconsulta) > 0 Then
-            While (fila <= UBound(splitdatosconsulta)) And (bool = False)
+            While (fila <= UBound(splitdatosconsulta)) And (encontrado = False)
                 If Trim(UCase(Split(splitdatosconsulta(fila), "=")(0))) = UCase(cadena) Then
-                    bool = True
+                    encontrado = True
                     valor = UCase(Split(splitdatosconsulta(fila), "=")(1))
                     valor = Trim(valor)
                     If Left(valor, 1) = "'" Then valor = Mid(valor, 2)
@@ -668,16 +649,15 @@ Partial Public Class ConexionBD
     Private Sub migracion_bd_local(ByVal sentencia As String, ByVal tienda As String)
 
         sentencia = Replace(sentencia, ",,", "")
-        Dim contenido As String = frase_en_fichero_final()
-        Dim numFichero As Integer = FreeFile()
+        Dim carpeta As String = frase_en_fichero_final()
         Dim Fichero As String
         If tienda <> "FENROREX60" Then
-            Fichero = Dir(contenido & ".SQL", vbSystem)
+            Fichero = Dir(carpeta & ".SQL", vbSystem)
         Else
-            Fichero = Dir(contenido & ".SQL", vbReadOnly)
+            Fichero = Dir(carpeta & ".SQL", vbReadOnly)
         End If
-        If Fichero = "" Then Fichero = System.IO.Path.GetFileName(contenido & ".SQL")
-        Dim writer As New System.IO.StreamWriter(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(contenido & ".SQL"), Fichero), True)
+        If Fichero = "" Then Fichero = System.IO.Path.GetFileName(carpeta & ".SQL")
+        Dim writer As New System.IO.StreamWriter(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(carpeta & ".SQL"), Fichero), True)
         writer.WriteLine(sentencia)
         writer.Close()
     End Sub
