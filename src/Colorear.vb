@@ -419,7 +419,6 @@ Public Class Colorear
 
         Dim sqllocal As String
         Dim dataadaptador As OleDbDataAdapter
-        Dim comando As New OleDbCommand
         Dim reader As DataTableReader = Nothing
         Dim dstable As DataTable
 
@@ -460,7 +459,6 @@ Public Class Colorear
             reader.Close()
         Catch ex As Exception
         End Try
-        If comando Is Nothing = False Then comando.Dispose()
         If reader Is Nothing = False Then reader.Close()
     End Sub
 
@@ -485,9 +483,9 @@ Public Class Colorear
         ' Only the text before the first underscore is kept, so "pedidos_lineas" is checked as
         ' "pedidos". A name with no underscore is used whole.
         If NombreTablaOrigen.Contains("_") = True Then
-            Dim adivina() As String
-            adivina = NombreTablaOrigen.Split("_"c)
-            tablaRestrCampo1 = adivina(0)
+            Dim partes() As String
+            partes = NombreTablaOrigen.Split("_"c)
+            tablaRestrCampo1 = partes(0)
         End If
 
         sqlcomando = "select * from config where Item='" & Replace(tablaRestrCampo1, "'", "''") & "' and tabla='" & Replace(formulario, "'", "''") & "' and campo='" & Replace(discobd, "'", "''") & Replace(tablabd, "'", "''") & "'"
@@ -509,9 +507,9 @@ Public Class Colorear
         Dim tablaRestrCampo1 As String
         tablaRestrCampo1 = NombreTablaOrigen
         If tablaRestrCampo1.Contains("_") Then
-            Dim adivina() As String
-            adivina = tablaRestrCampo1.Split("_"c)
-            tablaRestrCampo1 = adivina(0)
+            Dim partes() As String
+            partes = tablaRestrCampo1.Split("_"c)
+            tablaRestrCampo1 = partes(0)
         End If
         Dim sqlcomando As String
         sqlcomando = "select * from config where Item='" & Replace(tablaRestrCampo1, "'", "''") & "' and tabla='" & Replace(valor, "'", "''") & "' and campo='" & Replace(discobd, "'", "''") & Replace(tablabd, "'", "''") & "'"
