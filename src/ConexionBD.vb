@@ -110,7 +110,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
+            consulta = LiteralesVaciosANull(consulta)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -141,7 +141,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
+            consulta = LiteralesVaciosANull(consulta)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -172,7 +172,7 @@ Partial Public Class ConexionBD
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
+            consulta = LiteralesVaciosANull(consulta)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
@@ -195,12 +195,20 @@ Partial Public Class ConexionBD
     End Function
 
 
+    ''' <summary>
+    ''' Access path: turns each empty string literal into Null and leaves every other literal, with
+    ''' its doubled quotes, as it is.
+    ''' </summary>
+    Private Shared Function LiteralesVaciosANull(ByVal consulta As String) As String
+        Return Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
+    End Function
+
     Public Function GrabacionBD(ByVal consulta As String, ByVal ParamArray valores() As Object) As Integer
         Dim st As Integer = 0
 
         If esAccess2000 Then
             consulta = consulta.Replace("GETDATE()", "NOW()")
-            consulta = Text.RegularExpressions.Regex.Replace(consulta, "'(?:[^']|'')*'", Function(literal) If(literal.Value = "''", "Null", literal.Value))
+            consulta = LiteralesVaciosANull(consulta)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bLEN\(", "Len(", Text.RegularExpressions.RegexOptions.IgnoreCase)
             consulta = Text.RegularExpressions.Regex.Replace(consulta, "\bCHARINDEX\;", "Instr(", Text.RegularExpressions.RegexOptions.IgnoreCase)
         End If
